@@ -7,5 +7,6 @@ Public Class frmDebug
         End Set
     End Property
     Public Sub SetPosition(NewLocation As Point)
+        SetWindowPosition(NewLocation, Me)
     End Sub
 End Class

@@ -52,6 +52,9 @@ Module modCommon
     Public Const vbWindowBottomLeft As Short = 6
     Public Const vbWindowBottomCenter As Short = 7
     Public Const vbWindowBottomRight As Short = 8
+
+    ' ASCII record separator
+    Public Const vbRs As String = ChrW(30)
     Public Enum enumPosition As Byte
         POSITION_TOP_LEFT
         POSITION_TOP_CENTER
@@ -1526,7 +1529,7 @@ Module modCommon
             ' === Do the decodificaiton
             Do While Len(C) > 0 And InListFlag
                 ' === Get the next character and convert it to d
-                Ch = Left(C, 1)
+                Ch = Microsoft.VisualBasic.Left(C, 1)
 
                 Select Case Ch
                     Case "0" To "9" : d = CShort(Val(Ch))
@@ -1567,7 +1570,7 @@ Module modCommon
         ' back as typed.
         Dim RetVal As Integer = GetWindowText(CType(ForegroundHandle, IntPtr), TitleText, TextLength)
 
-        TitleText = Left(TitleText, TextLength - 1)
+        TitleText = Microsoft.VisualBasic.Left(TitleText, TextLength - 1)
         Return TitleText
     End Function
 

@@ -128,8 +128,13 @@ Partial Public Class SSDRlib
 
             If API.RadioList.Count = 0 Then
                 DisplayMode = DisplayModes.NoRadios
-                ' Cancel raises FatalError and Retry scans again. Any other result, including
-                ' Abort from Close, ends the loop.
+                ' Waits, pumping messages, until Retry or Close answers. Cancel raises FatalError
+                ' and Retry scans again. Any other result, including Abort from Close, ends the
+                ' loop.
+                DialogResult = DialogResult.None
+                Do While DialogResult = DialogResult.None
+                    Application.DoEvents()
+                Loop
                 Select Case DialogResult
                     Case DialogResult.Cancel
                         Dim args As New FatalErrorEventArgs()
@@ -642,6 +647,8 @@ Partial Public Class SSDRlib
     End Sub
 
     Public Sub CWX_CharSentEventHandler(ByVal i As Integer) Handles MyCWX.CharSent
+        SentCharacterIndex = i
+        CharacterSent = True
         RaiseEvent CharSent(i)
     End Sub
 
@@ -659,6 +666,8 @@ Partial Public Class SSDRlib
 
     Public Sub RADIO_MemoryRemoved(ByVal m As Memory) Handles MyRadio.MemoryRemoved
         Dim args As MemoryListChangedEventArgs
+        RemovedMemory = m
+        _memoryremoved = True
         RaiseEvent MemoryRemoved(m)
         args = New MemoryListChangedEventArgs()
         args.Mem = m
@@ -667,11 +676,17 @@ Partial Public Class SSDRlib
     End Sub
 
     Public Sub RADIO_SliceAdded(ByVal slc As Slice) Handles MyRadio.SliceAdded
+        AddedSlice = slc
+        ListOfSlicesChanged = True
         RaiseEvent SliceAdded(slc)
+        RaiseEvent SliceListChanged()
     End Sub
 
     Public Sub RADIO_SliceRemovedr(ByVal slc As Slice) Handles MyRadio.SliceRemoved
+        RemovedSlice = slc
+        ListOfSlicesChanged = True
         RaiseEvent SliceRemoved(slc)
+        RaiseEvent SliceListChanged()
     End Sub
 
     Public Sub RADIO_SWRDataReady(ByVal lclSWR As Single) Handles MyRadio.SWRDataReady
@@ -812,6 +827,7 @@ Partial Public Class SSDRlib
                     ' only while a SmartSDR process runs and a version string can be read.
                     If Not TransmitSliceBand = PrevTXBand Then
                         PrevTXBand = TransmitSliceBand
+                        OnTransmitSliceBandChanged(TXSliceName, PrevTXBand)
                     End If
                 End If
             End If
@@ -937,10 +953,14 @@ Partial Public Class SSDRlib
     Public Function ClientIsRunning() As Boolean
         Dim plist() As Process = Process.GetProcesses
         For Each p As Process In plist
-            ' Any process whose name starts with "SmartSDR" counts as the client running.
-            If p.ProcessName Like "SmartSDR*" Then
-                Return True
-            End If
+            ' Any process whose name starts with "SmartSDR" counts as the client running. One
+            ' that has exited since the list was taken has no name left to read, and is skipped.
+            Try
+                If p.ProcessName Like "SmartSDR*" Then
+                    Return True
+                End If
+            Catch ex As InvalidOperationException
+            End Try
         Next
         Return False
     End Function
@@ -1304,7 +1324,7 @@ Partial Public Class SSDRlib
     End Sub
 
     Public Sub OnCharSent(ByVal CharacterIndex As Integer)
-
+        RaiseEvent CharSent(CharacterIndex)
     End Sub
 
     Protected Overridable Sub OnFatalError(ByVal e As FatalErrorEventArgs)
@@ -1312,15 +1332,15 @@ Partial Public Class SSDRlib
     End Sub
 
     Public Sub OnMemoryAdded(ByRef m As Memory)
-
+        RaiseEvent MemoryAdded(m)
     End Sub
 
     Public Sub OnMemoryListChanged()
-
+        RaiseEvent MemoryListChanged(Me, New MemoryListChangedEventArgs())
     End Sub
 
     Public Sub OnMemoryRemoved(ByRef m As Memory)
-
+        RaiseEvent MemoryRemoved(m)
     End Sub
 
     Public Sub OnTXBandSettingsAdded(ByRef txbs As TxBandSettings)
@@ -1340,15 +1360,15 @@ Partial Public Class SSDRlib
     End Sub
 
     Public Sub OnSliceAdded(ByVal slc As Slice)
-
+        RaiseEvent SliceAdded(slc)
     End Sub
 
     Public Sub OnSliceListChanged()
-
+        RaiseEvent SliceListChanged()
     End Sub
 
     Public Sub OnSliceRemoved(ByVal slc As Slice)
-
+        RaiseEvent SliceRemoved(slc)
     End Sub
 
     Public Sub OnTransmitSliceBandChanged(ByVal Slice As String, ByVal Band As String)
