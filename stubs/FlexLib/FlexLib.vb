@@ -89,7 +89,11 @@ Namespace Flex.Smoothlake.FlexLib
                 Return
             End If
             AppliedText = Text
-            ApplyRadioFile(Text)
+            Try
+                ApplyRadioFile(Text)
+            Catch ex As Exception When TypeOf ex Is FormatException Or TypeOf ex Is IndexOutOfRangeException
+                Console.Error.WriteLine("FlexLib stand-in: a line of " & FileName & " can't be read (" & ex.Message & ")")
+            End Try
         End Sub
 
         Private Shared Sub ApplyRadioFile(ByVal Text As String)
