@@ -310,10 +310,10 @@ Namespace Flex.Smoothlake.FlexLib
     End Class
 
     Public Class Memory
-        Private ReadOnly Owner_Radio As Radio
+        Private ReadOnly MyRadio As Radio
 
         Friend Sub New(ByVal r As Radio, ByVal MemoryIndex As Integer)
-            Owner_Radio = r
+            MyRadio = r
             Index = MemoryIndex
         End Sub
 
@@ -338,7 +338,7 @@ Namespace Flex.Smoothlake.FlexLib
         Public Property DIGUOffset As Integer
 
         Public Sub Remove()
-            Owner_Radio.RemoveMemory(Me)
+            MyRadio.RemoveMemory(Me)
         End Sub
     End Class
 
