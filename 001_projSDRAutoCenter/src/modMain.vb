@@ -54,16 +54,14 @@ Module modMain
 
         Dim Pan As Panadapter = SDR.MySlice.Panadapter
         Dim Frequency As Double = SDR.MySlice.Freq
-        If Frequency <> LastFrequency AndAlso
-                (Frequency < Pan.CenterFreq - Pan.Bandwidth / 2 Or Frequency > Pan.CenterFreq + Pan.Bandwidth / 2) Then
-            Pan.CenterFreq = Frequency
-        End If
+        Dim HalfWidth As Double = Pan.Bandwidth / 2
+        If Frequency <> LastFrequency AndAlso Math.Abs(Frequency - Pan.CenterFreq) > HalfWidth Then Pan.CenterFreq = Frequency
 
         frm.DebugData = "Slice Frequency = " & Format(Frequency, "0.000000") & " MHz" & vbLf &
                         "Last Frequency = " & Format(LastFrequency, "0.000000") & " MHz" & vbLf &
                         "Panadapter Center = " & Format(Pan.CenterFreq, "0.000000") & " MHz" & vbLf &
-                        "Panadapter Low Limit = " & Format(Pan.CenterFreq - Pan.Bandwidth / 2, "0.000000") & " MHz" & vbLf &
-                        "Panadapter High Limit = " & Format(Pan.CenterFreq + Pan.Bandwidth / 2, "0.000000") & " MHz" & vbLf &
+                        "Panadapter Low Limit = " & Format(Pan.CenterFreq - HalfWidth, "0.000000") & " MHz" & vbLf &
+                        "Panadapter High Limit = " & Format(Pan.CenterFreq + HalfWidth, "0.000000") & " MHz" & vbLf &
                         "Mode = " & SDR.MySlice.DemodMode
         LastFrequency = Frequency
     End Sub
