@@ -20,17 +20,24 @@ Public Class ClientTests
     End Sub
 
     <Fact>
-    Public Sub BindsToTheFirstSmartSDRClient()
+    Public Sub BindsToTheFirstSmartSDRClientOnConnectAndAgainOnceCleared()
         Dim SDR As SSDRlib = TestRadios.ConnectFirstRadio(TestRadios.Shack)
-        Dim Msg As String = ""
         Assert.True(SDR.ClientIsRunning())
-        Assert.True(SDR.BindToClient(Msg), Msg)
         Assert.Equal("0x11", SDR.MyRadio.BoundClientID)
+        SDR.MyRadio.BoundClientID = Nothing
+        Assert.True(TestRadios.WaitFor(Function() SDR.MyRadio.BoundClientID = "0x11"))
+    End Sub
+
+    <Fact>
+    Public Sub LeavesARadioBelow276Unbound()
+        Dim SDR As SSDRlib = TestRadios.ConnectFirstRadio(TestRadios.Portable.Replace("slice", "client = SmartSDR-Win | 0x11" & vbLf & "slice"))
+        Assert.False(SDR.CanBindToClient)
+        Assert.False(TestRadios.WaitFor(Function() Not IsNothing(SDR.MyRadio.BoundClientID), 1))
     End Sub
 
     <Fact>
     Public Sub BindingFailsWhenNoClientReports()
-        Dim SDR As SSDRlib = TestRadios.ConnectFirstRadio(TestRadios.Shack.Replace("client", "#client"))
+        Dim SDR As SSDRlib = TestRadios.ConnectFirstRadio(TestRadios.Shack.Replace("client", "#client"), Bind:=False)
         Dim Msg As String = ""
         SDR.MyRadio.BoundClientID = "0x11"
         Assert.False(SDR.BindToClient(Msg))

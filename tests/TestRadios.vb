@@ -28,9 +28,9 @@ Friend Module TestRadios
     End Sub
 
     ''' <summary>A new SSDRlib that connects the first radio on its own.</summary>
-    Friend Function ConnectFirstRadio(ByVal Radios As String, Optional ByVal TimeOut As Double = 1) As SSDRlib
+    Friend Function ConnectFirstRadio(ByVal Radios As String, Optional ByVal TimeOut As Double = 1, Optional ByVal Bind As Boolean = True) As SSDRlib
         SetRadios(Radios)
-        Return New SSDRlib("Test", "1.0", New Bitmap(10, 10), "", True, True, TimeOut)
+        Return New SSDRlib("Test", "1.0", New Bitmap(10, 10), "", True, Bind, TimeOut)
     End Function
 
     ''' <summary>Handles messages until the condition holds, or the seconds have passed.</summary>

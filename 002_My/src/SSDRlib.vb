@@ -263,10 +263,13 @@ Partial Public Class SSDRlib
     End Property
 
     ''' <summary>
-    ''' The initializer runs once, when the instance is created and before the constructor body. The
-    ''' property keeps that result and never re-reads the version.
+    ''' True when the connected radio's SmartSDR version is 2.7.6 or above; read on each call.
     ''' </summary>
-    Public ReadOnly Property CanBindToClient As Boolean = CurrentVersion() >= New Version(2, 7, 6)
+    Public ReadOnly Property CanBindToClient As Boolean
+        Get
+            Return CurrentVersion() >= New Version(2, 7, 6)
+        End Get
+    End Property
 
     Public Property CWX_Delay As Integer
         Get
