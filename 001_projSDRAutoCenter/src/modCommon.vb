@@ -417,35 +417,37 @@ Module modCommon
             ' === Case #3 -- A string containing multiple expressions like "1 year, 2 mon, 3 days, 4 hrs 5 mins, 6 secs"
         Else
 
-            ' === Eliminate blanks and "+" signs and rename all interval expressions into single-character codes
-            StrTime = Replace(StrTime, " ", "")
+            ' === Eliminate blanks and commas and rename all interval expressions into single-character codes
+            StrTime = UCase(Replace(Replace(StrTime, " ", ""), ",", ""))
             ' A Count of 1 replaces only the first occurrence of each spelling. Option Compare
-            ' Text makes the matches case-insensitive.
+            ' Text makes the matches case-insensitive. The single letters compare binary, so they
+            ' match only the upper-case text left over and not the codes already put in, and "Y"
+            ' and "D" come after the words that hold them.
             StrTime = Replace(StrTime, "YEARS", ",yyyy|", 1, 1)
             StrTime = Replace(StrTime, "YEAR", ",yyyy|", 1, 1)
             StrTime = Replace(StrTime, "YR", ",yyyy|", 1, 1)
-            StrTime = Replace(StrTime, "Y", ",yyyy|", 1, 1)
             StrTime = Replace(StrTime, "MONTHS", ",m|", 1, 1)
             StrTime = Replace(StrTime, "MONTH", ",m|", 1, 1)
             StrTime = Replace(StrTime, "MON", ",m|", 1, 1)
             StrTime = Replace(StrTime, "DAYS", ",d|", 1, 1)
             StrTime = Replace(StrTime, "DAY", ",d|", 1, 1)
-            StrTime = Replace(StrTime, "D", ",d|", 1, 1)
+            StrTime = Replace(StrTime, "Y", ",yyyy|", 1, 1, CompareMethod.Binary)
             StrTime = Replace(StrTime, "HOURS", ",h|", 1, 1)
             StrTime = Replace(StrTime, "HOUR", ",h|", 1, 1)
             StrTime = Replace(StrTime, "HRS", ",h|", 1, 1)
             StrTime = Replace(StrTime, "HR", ",h|", 1, 1)
-            StrTime = Replace(StrTime, "H", ",h|", 1, 1)
+            StrTime = Replace(StrTime, "H", ",h|", 1, 1, CompareMethod.Binary)
             StrTime = Replace(StrTime, "MINUTES", ",n|", 1, 1)
             StrTime = Replace(StrTime, "MINUTE", ",n|", 1, 1)
             StrTime = Replace(StrTime, "MINS", ",n|", 1, 1)
             StrTime = Replace(StrTime, "MIN", ",n|", 1, 1)
-            StrTime = Replace(StrTime, "M", ",n|", 1, 1)
+            StrTime = Replace(StrTime, "M", ",n|", 1, 1, CompareMethod.Binary)
             StrTime = Replace(StrTime, "SECONDS", ",s|", 1, 1)
             StrTime = Replace(StrTime, "SECOND", ",s|", 1, 1)
             StrTime = Replace(StrTime, "SECS", ",s|", 1, 1)
             StrTime = Replace(StrTime, "SEC", ",s|", 1, 1)
-            StrTime = Replace(StrTime, "S", ",s|", 1, 1)
+            StrTime = Replace(StrTime, "D", ",d|", 1, 1, CompareMethod.Binary)
+            StrTime = Replace(StrTime, "S", ",s|", 1, 1, CompareMethod.Binary)
 
             ' === Eliminate trailing separators
             Do While Microsoft.VisualBasic.Right$(StrTime, 1) = "|"
@@ -773,6 +775,7 @@ Module modCommon
 
                 End Try
             Loop
+            parser.Close()
 
             Return True
 
@@ -1070,6 +1073,7 @@ Module modCommon
     Public Sub TimeDelay(ByRef dt As Single, Optional ByRef EventsOK As Boolean = True)
         Dim xStartTime As TimeSpan
         Dim xEndTime As DateTime
+        Dim xPriority As System.Threading.ThreadPriority = System.Threading.Thread.CurrentThread.Priority
 
         System.Threading.Thread.CurrentThread.Priority = System.Threading.ThreadPriority.Highest
         ' A TimeSpan tick is 100 ns, so seconds are multiplied by 10,000,000. 2.151 s gives
@@ -1082,6 +1086,7 @@ Module modCommon
             ' With EventsOK, UI events, including re-entrant clicks, run during the wait.
             System.Threading.Thread.Sleep(10)
         Loop
+        System.Threading.Thread.CurrentThread.Priority = xPriority
     End Sub
 
     '***********************************************************************************************************************
@@ -1197,7 +1202,7 @@ Module modCommon
     ' RETURNS:  True if X1 and X2 differ in "delta" or less
     '****************************************************************************************************************
     Public Function AlmostEquals(ByVal X1 As Byte, ByVal X2 As Byte, ByVal delta As Byte) As Boolean
-        Return Math.Abs(CType(X1 - X2, Byte)) <= CType(delta, Byte)
+        Return Math.Abs(CInt(X1) - CInt(X2)) <= CType(delta, Byte)
     End Function
 
     Public Function AlmostEquals(ByVal X1 As Decimal, ByVal X2 As Decimal, ByVal delta As Decimal) As Boolean
@@ -1232,15 +1237,15 @@ Module modCommon
     End Function
 
     Public Function AlmostEquals(ByVal X1 As UInteger, ByVal X2 As UInteger, ByVal delta As UInteger) As Boolean
-        Return Math.Abs(CLng(X1 - X2)) <= CType(delta, Long)
+        Return Math.Abs(CLng(X1) - CLng(X2)) <= CType(delta, Long)
     End Function
 
     Public Function AlmostEquals(ByVal X1 As ULong, ByVal X2 As ULong, ByVal delta As ULong) As Boolean
-        Return Math.Abs(X1 - X2) <= delta
+        Return Math.Abs(CDec(X1) - CDec(X2)) <= delta
     End Function
 
     Public Function AlmostEquals(ByVal X1 As UShort, ByVal X2 As UShort, ByVal delta As UShort) As Boolean
-        Return Math.Abs(CType(X1 - X2, UShort)) <= CType(delta, UShort)
+        Return Math.Abs(CInt(X1) - CInt(X2)) <= CType(delta, UShort)
     End Function
 
 #End Region ' ALMOST EQUALS
@@ -1462,9 +1467,9 @@ Module modCommon
             Loop Until RetCode Or Cnt > Attempts Or WasCanceled
 
             ' === Check if new file exists
-            If Not File.Exists(FileName) Then
-                ' The old file is only restored when no new file exists. If FileName exists after
-                ' the loop, even from an earlier run, the function returns True.
+            If Not RetCode Or Not File.Exists(FileName) Then
+                ' The old file is only restored when no new file exists. A failed download fails
+                ' even when FileName is left from an earlier run.
                 If File.Exists(SaveFileName) Then
                     File.Move(SaveFileName, FileName)
                     Throw New ApplicationException("Download failed -- Original file restored." & vbCrLf &
@@ -1533,7 +1538,8 @@ Module modCommon
 
                 Select Case Ch
                     Case "0" To "9" : d = CShort(Val(Ch))
-                    Case "A" To "Z" : d = CShort(Asc(Ch) - Asc("A") + 10)
+                    Case "A" To "Z" : d = CShort(Asc(UCase(Ch)) - Asc("A") + 10)
+                    Case Else : d = N
                 End Select
 
                 ' ==== If the d value is larger than the base, generate an error
@@ -1711,8 +1717,8 @@ Module modCommon
         pY = Min(NewPosition.Y, R.Bottom - Window.Height)
 
         ' Ensure that the upper left corner is on the screen
-        pX = Max(pX, 0)
-        pY = Max(pY, 0)
+        pX = Max(pX, R.Left)
+        pY = Max(pY, R.Top)
 
         ' Save the new location
         Window.Location = New Point(pX, pY)
@@ -1731,10 +1737,11 @@ Module modCommon
         Try
             ' GetResponse throws a WebException for error statuses such as 404. Those, and any
             ' non-HTTP URL that fails the cast, end in the Catch as False.
-            Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
-            If response.StatusCode.ToString() = "OK" Then
-                Return True
-            End If
+            Using response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
+                If response.StatusCode.ToString() = "OK" Then
+                    Return True
+                End If
+            End Using
 
             Return False
 
@@ -1753,6 +1760,7 @@ Module modCommon
             ' reaches the caller. Error statuses such as 404 or 500 count as unavailable.
             Dim request As WebRequest = WebRequest.Create(WebURL)
             Dim response As WebResponse = request.GetResponse()
+            response.Close()
 
             Return True
 

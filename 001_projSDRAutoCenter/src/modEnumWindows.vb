@@ -36,7 +36,7 @@ Module modEnumWindows
 
 
     Private WindowList As New ArrayList
-    Public Function getWindowList(Optional ByVal errorMessage As String = "") As Boolean
+    Public Function getWindowList(Optional ByRef errorMessage As String = "") As Boolean
 
         Dim intCommaPos As Integer
         ' Cleared so repeated calls don't pile up entries from earlier passes.

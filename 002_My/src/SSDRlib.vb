@@ -43,7 +43,7 @@ Partial Public Class SSDRlib
     Public Const BAND_6m As String = "6m"
     Public Const BAND_4m As String = "4m"
     Public Const BAND_2m As String = "2m"
-    Public Const BAND_Gen As String = "160m"
+    Public Const BAND_Gen As String = "GEN"
     Public Const BAND_2200m As String = "2200m"
     Public Const BAND_630m As String = "630m"
     Public Const MODE_CW As String = "CW"
@@ -184,6 +184,7 @@ Partial Public Class SSDRlib
                         args.Message = ErrMsg
                         RaiseEvent FatalError(Me, args)
                         Me.Close()
+                        Exit Sub
                     End If
                     If CanBindToClient Then
                         If Not BindToClient(ErrMsg) Then
@@ -1511,9 +1512,9 @@ Partial Public Class SSDRlib
         For TN = 0 To intTimeOut
             pbLooking.Value = TN
             pbLooking.Refresh()
-            ' With auto-connect on, the first radio in the list is taken as soon as any appears,
-            ' before the serial number is checked.
-            If _auto Then
+            ' With auto-connect on and no serial number given, the first radio in the list is taken
+            ' as soon as any appears.
+            If _auto And String.IsNullOrEmpty(_sn) Then
                 If API.RadioList.Count > 0 Then
                     Return 0
                 End If
