@@ -225,15 +225,14 @@ Partial Public Class SSDRlib
             If Not IsNothing(MyRadio) Then
                 If MyRadio.Connected Then
                     If Not IsNothing(MyRadio.ActiveSlice) Then
-                        Dim SliceIndex As Integer = MyRadio.ActiveSlice.Index
-                        ActiveSliceName = Chr(SliceIndex + 65)
+                        ActiveSliceName = Chr(MyRadio.ActiveSlice.Index + 65)
                     End If
                 End If
             End If
         End Get
     End Property
 
-    Public ReadOnly Property BandNames() As Dictionary(Of Integer, String) = New Dictionary(Of Integer, String) From {{0, "160m"}, {1, BAND_80m}, {2, BAND_60m}, {3, BAND_40m}, {4, BAND_30m}, {5, BAND_20m}, {6, BAND_17m}, {8, BAND_15m}, {9, BAND_12m}, {10, BAND_10m}, {11, BAND_6m}, {12, BAND_4m}, {13, BAND_2m}, {14, "160m"}, {15, BAND_2200m}, {16, BAND_630m}}
+    Public ReadOnly Property BandNames() As Dictionary(Of Integer, String) = New Dictionary(Of Integer, String) From {{0, BAND_160m}, {1, BAND_80m}, {2, BAND_60m}, {3, BAND_40m}, {4, BAND_30m}, {5, BAND_20m}, {6, BAND_17m}, {8, BAND_15m}, {9, BAND_12m}, {10, BAND_10m}, {11, BAND_6m}, {12, BAND_4m}, {13, BAND_2m}, {14, BAND_160m}, {15, BAND_2200m}, {16, BAND_630m}}
 
     Public Property RemovedMemory As Memory = Nothing
 
@@ -620,8 +619,7 @@ Partial Public Class SSDRlib
                     ' TransmitSlice. It can therefore return "?" where TransmitSlice finds a
                     ' slice.
                     If Not IsNothing(MyRadio.TransmitSlice) Then
-                        Dim SliceIndex As Integer = MyRadio.TransmitSlice.Index
-                        TXSliceName = Chr(SliceIndex + 65)
+                        TXSliceName = Chr(MyRadio.TransmitSlice.Index + 65)
                     End If
                 End If
             End If
@@ -686,7 +684,7 @@ Partial Public Class SSDRlib
         RaiseEvent SliceListChanged()
     End Sub
 
-    Public Sub RADIO_SliceRemovedr(ByVal slc As Slice) Handles MyRadio.SliceRemoved
+    Public Sub RADIO_SliceRemoved(ByVal slc As Slice) Handles MyRadio.SliceRemoved
         RemovedSlice = slc
         ListOfSlicesChanged = True
         RaiseEvent SliceRemoved(slc)
@@ -700,7 +698,7 @@ Partial Public Class SSDRlib
         End If
     End Sub
 
-    Public Sub RADIO_PATempDataReadyr(ByVal lclTemp As Single) Handles MyRadio.PATempDataReady
+    Public Sub RADIO_PATempDataReady(ByVal lclTemp As Single) Handles MyRadio.PATempDataReady
         Temperature = lclTemp
     End Sub
 
@@ -1083,7 +1081,7 @@ Partial Public Class SSDRlib
                 Case 2.5, 5, 10, 15, 20
                     Return "WWV"
                 Case Else
-                    Return "GEN"
+                    Return BAND_Gen
             End Select
         Else
             ' With a mode given, only the 60 m channel test applies. Any other frequency, even one
@@ -1091,7 +1089,7 @@ Partial Public Class SSDRlib
             If Is60m(Frequency, Mode) Then
                 Return BAND_60m
             Else
-                Return "GEN"
+                Return BAND_Gen
             End If
         End If
     End Function
@@ -1500,7 +1498,6 @@ Partial Public Class SSDRlib
     End Sub
 
     Private Function ScanRadios(ByVal _timeout As Integer, Optional ByVal _auto As Boolean = False, Optional ByVal _sn As String = "") As Integer
-        Dim dummy As String = ""
         Dim TN As Integer
         ' The scan polls every 10 ms, so seconds × 100 gives the step count. A 17 s timeout makes
         ' 1700 steps, and the loop runs 1701 times because the upper bound is inclusive.
