@@ -687,13 +687,11 @@ Module modCommon
         Dim SaveY As Boolean = False
         Dim nn As Integer
         Dim OutLocation As Point
-        Dim LocationStr2 As String
 
         ' === Remove the "{" and "}" characters and split the remaining string in its components
-        LocationStr2 = LocationStr
-        LocationStr2 = Replace(LocationStr2, "{", "")
-        LocationStr2 = Replace(LocationStr2, "}", "")
-        strSections = Split(LocationStr2, ",")
+        LocationStr = Replace(LocationStr, "{", "")
+        LocationStr = Replace(LocationStr, "}", "")
+        strSections = Split(LocationStr, ",")
 
         For nn = 0 To UBound(strSections)
             ' This expects the text Point.ToString produces, e.g. "{X=10,Y=-20}". Both X and Y
@@ -1071,15 +1069,15 @@ Module modCommon
     '                    EventsOK (optional). If true, the "Application.DoEvents" is called within the wait loop
     '**********************************************************************************************************************
     Public Sub TimeDelay(ByRef dt As Single, Optional ByRef EventsOK As Boolean = True)
-        Dim xStartTime As TimeSpan
+        Dim xDelayTime As TimeSpan
         Dim xEndTime As DateTime
         Dim xPriority As System.Threading.ThreadPriority = System.Threading.Thread.CurrentThread.Priority
 
         System.Threading.Thread.CurrentThread.Priority = System.Threading.ThreadPriority.Highest
         ' A TimeSpan tick is 100 ns, so seconds are multiplied by 10,000,000. 2.151 s gives
         ' 21,510,000 ticks.
-        xStartTime = New TimeSpan(CType(dt * 10000000.0, Long))
-        xEndTime = Now() + xStartTime
+        xDelayTime = New TimeSpan(CType(dt * 10000000.0, Long))
+        xEndTime = Now() + xDelayTime
         Do While Now < xEndTime
             If EventsOK Then Application.DoEvents()
             ' The end time is checked every 10 ms, so the delay can overrun by about one sleep.
@@ -1202,7 +1200,7 @@ Module modCommon
     ' RETURNS:  True if X1 and X2 differ in "delta" or less
     '****************************************************************************************************************
     Public Function AlmostEquals(ByVal X1 As Byte, ByVal X2 As Byte, ByVal delta As Byte) As Boolean
-        Return Math.Abs(CInt(X1) - CInt(X2)) <= CType(delta, Byte)
+        Return Math.Abs(CInt(X1) - CInt(X2)) <= delta
     End Function
 
     Public Function AlmostEquals(ByVal X1 As Decimal, ByVal X2 As Decimal, ByVal delta As Decimal) As Boolean
@@ -1217,7 +1215,7 @@ Module modCommon
     End Function
 
     Public Function AlmostEquals(ByVal X1 As Integer, ByVal X2 As Integer, ByVal delta As Integer) As Boolean
-        Return Math.Abs(CInt(X1 - X2)) <= CType(delta, Integer)
+        Return Math.Abs(X1 - X2) <= delta
     End Function
 
     Public Function AlmostEquals(ByVal X1 As Long, ByVal X2 As Long, ByVal delta As Long) As Boolean
@@ -1225,11 +1223,11 @@ Module modCommon
     End Function
 
     Public Function AlmostEquals(ByVal X1 As SByte, ByVal X2 As SByte, ByVal delta As SByte) As Boolean
-        Return Math.Abs(CType(X1 - X2, SByte)) <= CType(delta, SByte)
+        Return Math.Abs(X1 - X2) <= delta
     End Function
 
     Public Function AlmostEquals(ByVal X1 As Short, ByVal X2 As Short, ByVal delta As Short) As Boolean
-        Return Math.Abs(CType(X1 - X2, Short)) <= CType(delta, Short)
+        Return Math.Abs(X1 - X2) <= delta
     End Function
 
     Public Function AlmostEquals(ByVal X1 As Single, ByVal X2 As Single, ByVal delta As Single) As Boolean
@@ -1237,7 +1235,7 @@ Module modCommon
     End Function
 
     Public Function AlmostEquals(ByVal X1 As UInteger, ByVal X2 As UInteger, ByVal delta As UInteger) As Boolean
-        Return Math.Abs(CLng(X1) - CLng(X2)) <= CType(delta, Long)
+        Return Math.Abs(CLng(X1) - CLng(X2)) <= delta
     End Function
 
     Public Function AlmostEquals(ByVal X1 As ULong, ByVal X2 As ULong, ByVal delta As ULong) As Boolean
@@ -1245,7 +1243,7 @@ Module modCommon
     End Function
 
     Public Function AlmostEquals(ByVal X1 As UShort, ByVal X2 As UShort, ByVal delta As UShort) As Boolean
-        Return Math.Abs(CInt(X1) - CInt(X2)) <= CType(delta, UShort)
+        Return Math.Abs(CInt(X1) - CInt(X2)) <= delta
     End Function
 
 #End Region ' ALMOST EQUALS
@@ -1284,13 +1282,10 @@ Module modCommon
     '*****************************************************************************************************************
     Public Function CancelUnload(ByRef AbortProgram As Boolean) As Boolean
         ' The parameter hides the module-level AbortProgram, so only the value passed in is read.
-        Dim SaveCancel As Boolean
-
         ' === If Nothing is aborted, leave program
-        SaveCancel = AbortProgram
         ' With no abort pending, this returns False without asking. Otherwise it returns True only
         ' when the user answers No, meaning the exit is cancelled.
-        If Not AbortProgram Then Return SaveCancel
+        If Not AbortProgram Then Return False
 
         ' === The user requested this action, so let's ask once again
         Return MsgBox("Are you sure you want to exit the program?", vbYesNo + vbCritical + vbQuestion, "Confirm Exit") = MsgBoxResult.No
@@ -1574,7 +1569,7 @@ Module modCommon
         Dim TitleText As String = Space(TextLength)
         ' These are the ANSI entry points, so characters outside the system code page do not come
         ' back as typed.
-        Dim RetVal As Integer = GetWindowText(CType(ForegroundHandle, IntPtr), TitleText, TextLength)
+        GetWindowText(CType(ForegroundHandle, IntPtr), TitleText, TextLength)
 
         TitleText = Microsoft.VisualBasic.Left(TitleText, TextLength - 1)
         Return TitleText
