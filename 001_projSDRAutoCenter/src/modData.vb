@@ -242,7 +242,7 @@ Module modData
       Dim strFilter As String = strIndexColumn & " = '" & Replace(strIndexValue, "'", "''") & "'"
       ' Quotes are doubled to fit the filter-literal syntax, so O'Brien becomes 'O''Brien'. The
       ' column name is inserted as it stands. Only the first matching row is used.
-      Dim drFound() As DataRow = ds.Tables(strTable).Select(strIndexColumn & " = '" & Replace(strIndexValue, "'", "''") & "'")
+      Dim drFound() As DataRow = ds.Tables(strTable).Select(strFilter)
 
       If drFound.Length = 0 Then
         ' A Nothing default means "no fallback", while any other default, even "", turns a miss
@@ -334,7 +334,7 @@ Module modData
       Dim sr As New IO.StringReader(strData)
 
       ds = New DataSet
-      ds.ReadXml(CType(sr, IO.TextReader))
+      ds.ReadXml(sr)
 
       ReDim TableNames(ds.Tables.Count - 1)
 
@@ -391,10 +391,10 @@ Module modData
         ' Rows.Add fails if one of them disallows nulls and has no default.
         Dim dr As DataRow = ds.Tables(strTable).NewRow
         dr(strIndexColumn) = strIndexValue
-        dr(strValueColumn) = CObj(strValue)
+        dr(strValueColumn) = strValue
         ds.Tables(strTable).Rows.Add(dr)
       Else
-        drFound(0).Item(strValueColumn) = CObj(strValue)
+        drFound(0).Item(strValueColumn) = strValue
       End If
 
       ' This accepts pending changes in every table of the set, not only strTable, so RowState can
